@@ -33,7 +33,7 @@ Public Class IVIExample
     End Sub
 
 
-    Private Sub VISAComExample_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
+    Private Sub IVIExample_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
 
         ' No code needed here.
     End Sub
