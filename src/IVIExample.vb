@@ -62,7 +62,7 @@ Public Class IVIExample
             ' InStr returns 0 when the card type text does not contain "34950A".
             If InStr(ReturnedData, "34950A") = 0 Then
 
-                MsgBox("Incorrect module in slot " & SlotNum & "; select the correct slot.", 16, "34950A Example Program")
+                MsgBox("Incorrect module in slot " & SlotNum & "; select the correct slot.", vbCritical, "34950A Example Program")
                 ' Puts the channel back on slot 1 so the user can retry.
                 ChanNum.Text = "1" & ChNum
                 Exit Sub
@@ -185,7 +185,7 @@ Public Class IVIExample
             EndProg.Focus()
 
             ' Now let the user know trace has been downloaded and executed.
-            MsgBox("Trace Downloaded and excuted!", 48, "34950A Example Program")
+            MsgBox("Trace Downloaded and excuted!", vbExclamation, "34950A Example Program")
 
         Catch exp As Exception
 
@@ -226,7 +226,7 @@ Public Class IVIExample
 
                 ClockSource = "EXTernal"
                 ' Only a warning; the run continues without checking that a clock is connected.
-                MsgBox("You must provide a clock signal for the External Clock operation!", 64, "34950A Example Program")
+                MsgBox("You must provide a clock signal for the External Clock operation!", vbInformation, "34950A Example Program")
             End If
 
             ' Get polarity.
@@ -277,7 +277,7 @@ Public Class IVIExample
 
                 ' Val reads only the leading number, so text such as "abc" gives 0 and is
                 ' rejected.
-                MsgBox("Incorrect High Level value entered; use a value between 1.66 and 5.", 16, "Trace Example")
+                MsgBox("Incorrect High Level value entered; use a value between 1.66 and 5.", vbCritical, "Trace Example")
                 HighLevel.Text = "5"
                 Return (False)
 
@@ -288,7 +288,7 @@ Public Class IVIExample
             ' Check for bad data.
             If Val(Rate) < 10 Or Val(Rate) > 10000000.0 Then
 
-                MsgBox("Incorrect handshake rate value entered; use a value between 10 (10 Hz) and 10e6 (10 MHz).", 16, "Trace Example")
+                MsgBox("Incorrect handshake rate value entered; use a value between 10 (10 Hz) and 10e6 (10 MHz).", vbCritical, "Trace Example")
                 HandRate.Text = "1e6"
                 Return (False)
 
@@ -303,7 +303,7 @@ Public Class IVIExample
                 ' out-of-range text is rejected.
                 If NCycles <> "INF" Then
 
-                    MsgBox("Incorrect number of cycles entered; use a value between 1 and 255 or INF (for continous).", 16, "Trace Example")
+                    MsgBox("Incorrect number of cycles entered; use a value between 1 and 255 or INF (for continous).", vbCritical, "Trace Example")
                     TraceCycles.Text = "INF"
                     Return (False)
 
@@ -334,7 +334,7 @@ Public Class IVIExample
                 Else
 
                     ' Not valid channel for bank.
-                    MsgBox("Incorrect channel selected; use channel: s101, s102, s103, s104, s201, s202, s203, or s204 (s = slot number).", 16, "Trace Example")
+                    MsgBox("Incorrect channel selected; use channel: s101, s102, s103, s104, s201, s202, s203, or s204 (s = slot number).", vbCritical, "Trace Example")
                     ChanNum.Text = SlotNum & "101"
                     Return (False)
 
@@ -362,7 +362,7 @@ Public Class IVIExample
                 Else
 
                     ' Not valid channel for bank.
-                    MsgBox("Incorrect channel selected; use channel: s101, s103, s201, or s203 (s = slot number).", 16, "Trace Example")
+                    MsgBox("Incorrect channel selected; use channel: s101, s103, s201, or s203 (s = slot number).", vbCritical, "Trace Example")
                     ChanNum.Text = SlotNum & "101"
                     Return (False)
 
@@ -388,7 +388,7 @@ Public Class IVIExample
                 Else
 
                     ' Not valid channel for bank.
-                    MsgBox("Incorrect channel selected; use channel: s101or s201 (s = slot number).", 16, "Trace Example")
+                    MsgBox("Incorrect channel selected; use channel: s101or s201 (s = slot number).", vbCritical, "Trace Example")
                     ChanNum.Text = SlotNum & "101"
                     Return (False)
 
@@ -402,7 +402,7 @@ Public Class IVIExample
             ' Some error checking - no negative values or floating point values should be allowed.
             If InStr(TotalData, "-") Then
 
-                MsgBox("Trace Data includes a negative (-) number; negative values are not allowed.", 16, "34950A Example Program")
+                MsgBox("Trace Data includes a negative (-) number; negative values are not allowed.", vbCritical, "34950A Example Program")
                 Return (False)
 
             End If
@@ -410,7 +410,7 @@ Public Class IVIExample
 
             If InStr(TotalData, ".") Then
 
-                MsgBox("Trace Data includes a floating-point number; use only integers.", 16, "34950A Example Program")
+                MsgBox("Trace Data includes a floating-point number; use only integers.", vbCritical, "34950A Example Program")
                 Return (False)
 
             End If
@@ -456,7 +456,7 @@ Public Class IVIExample
 
                 If Val(Mid(TotalData, 1, Imax - 1)) > MaxVal Then
 
-                    MsgBox("Trace Data includes an incorrect value (" & Mid(TotalData, 1, Imax - 1) & "); enter the correct data values.", 16, "34950A Example Program")
+                    MsgBox("Trace Data includes an incorrect value (" & Mid(TotalData, 1, Imax - 1) & "); enter the correct data values.", vbCritical, "34950A Example Program")
                     Return (False)
 
                 Else
@@ -473,7 +473,7 @@ Public Class IVIExample
             ' Get last data point.
             If Val(TotalData) > MaxVal Then
 
-                MsgBox("Trace Data includes an incorrect value (" & TotalData & "); enter the correct data values.", 16, "34950A Example Program")
+                MsgBox("Trace Data includes an incorrect value (" & TotalData & "); enter the correct data values.", vbCritical, "34950A Example Program")
                 Return (False)
 
             Else
@@ -579,7 +579,7 @@ Public Class IVIExample
                 errString = "Error Number: " & myCode.ToString() _
                             & vbLf & "Error Message: " & myMes
                 ' Display instrument error messages.
-                MsgBox(errString, 64, "34950A Example Program")
+                MsgBox(errString, vbInformation, "34950A Example Program")
 
                 ' Check for another error.
                 DataLogger.Utility.ErrorQuery(myCode, myMes)
