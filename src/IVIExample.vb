@@ -439,7 +439,7 @@ Public Class IVIExample
                 Else
 
                     ' Capped at Integer.MaxValue because values are stored in Integer arrays.
-                    MaxVal = 2147483647
+                    MaxVal = Integer.MaxValue
 
                 End If
 
